@@ -19,6 +19,7 @@ Public Class AppSettings
     Public TileWidth As Integer = 150
     Public LastSync As String = ""
     Public LastBackup As String = ""
+    Public ApiBase As String = "https://api.scryfall.com"
 
     Public Function EffectiveLogPath() As String
         ' A blank or whitespace-only LogPath falls back to the importer's default location.
@@ -45,6 +46,7 @@ Public Class AppSettings
                     Current.TileWidth = Math.Max(90, Math.Min(260, Jx.GetI(d, "TileWidth", 150)))
                     Current.LastSync = Jx.GetS(d, "LastSync", "")
                     Current.LastBackup = Jx.GetS(d, "LastBackup", "")
+                    Current.ApiBase = Jx.GetS(d, "ApiBase", "https://api.scryfall.com")
                 End If
             End If
         Catch ex As Exception
@@ -62,6 +64,7 @@ Public Class AppSettings
             d("TileWidth") = Current.TileWidth
             d("LastSync") = Current.LastSync
             d("LastBackup") = Current.LastBackup
+            d("ApiBase") = Current.ApiBase
             ' Rewrites the whole file in one call.
             File.WriteAllText(Paths.SettingsFile, Jx.Serialize(d))
         Catch ex As Exception

@@ -151,8 +151,10 @@ Public Class CardGridControl
             End If
         Next
         If c > 0 Then y += th + gp + 6
-        ' A width of 0 means only vertical scrolling is ever offered.
-        Me.AutoScrollMinSize = New Size(0, y + left)
+        ' A width of 1 offers vertical scrolling only; a width of 0 gives Mono's horizontal scroll
+        ' bar a Maximum of -1 while the grid is narrower than a scroll bar, and its next resize then
+        ' fails to reset the bar's Value to 0.
+        Me.AutoScrollMinSize = New Size(1, y + left)
     End Sub
 
     Protected Overrides Sub OnPaint(e As PaintEventArgs)

@@ -291,7 +291,7 @@ Public Class CardService
     Private Function FetchByArena(id As Integer) As CardInfo
         Dim json As String
         Try
-            json = HttpGet("https://api.scryfall.com/cards/arena/" & id)
+            json = HttpGet(AppSettings.Current.ApiBase & "/cards/arena/" & id)
         Catch ex As WebException
             Dim resp = TryCast(ex.Response, HttpWebResponse)
             If resp IsNot Nothing AndAlso resp.StatusCode = HttpStatusCode.NotFound Then
@@ -362,7 +362,7 @@ Public Class CardService
         Dim res As New SearchResult()
         Dim json As String
         Try
-            json = HttpGet("https://api.scryfall.com/cards/search?q=" & Uri.EscapeDataString(query) & "&unique=cards&order=name&page=" & page)
+            json = HttpGet(AppSettings.Current.ApiBase & "/cards/search?q=" & Uri.EscapeDataString(query) & "&unique=cards&order=name&page=" & page)
         Catch ex As WebException
             Dim resp = TryCast(ex.Response, HttpWebResponse)
             If resp IsNot Nothing AndAlso resp.StatusCode = HttpStatusCode.NotFound Then Return res
@@ -399,9 +399,9 @@ Public Class CardService
     ''' </summary>
     Public Function ResolveByName(name As String, setCode As String, number As String) As CardInfo
         Dim c As CardInfo = Nothing
-        If setCode <> "" AndAlso number <> "" Then c = TryGet("https://api.scryfall.com/cards/" & Uri.EscapeDataString(setCode.ToLowerInvariant()) & "/" & Uri.EscapeDataString(number))
-        If c Is Nothing Then c = TryGet("https://api.scryfall.com/cards/named?exact=" & Uri.EscapeDataString(name))
-        If c Is Nothing Then c = TryGet("https://api.scryfall.com/cards/named?fuzzy=" & Uri.EscapeDataString(name))
+        If setCode <> "" AndAlso number <> "" Then c = TryGet(AppSettings.Current.ApiBase & "/cards/" & Uri.EscapeDataString(setCode.ToLowerInvariant()) & "/" & Uri.EscapeDataString(number))
+        If c Is Nothing Then c = TryGet(AppSettings.Current.ApiBase & "/cards/named?exact=" & Uri.EscapeDataString(name))
+        If c Is Nothing Then c = TryGet(AppSettings.Current.ApiBase & "/cards/named?fuzzy=" & Uri.EscapeDataString(name))
         If c Is Nothing Then Return Nothing
         If c.ArenaId <= 0 Then
             Dim sr = Search("!""" & c.Name & """ game:arena", 1)

@@ -19,6 +19,14 @@ Public Class DeckListBox
         DoubleBuffered = True
     End Sub
 
+    Protected Overrides Sub OnHandleCreated(e As EventArgs)
+        MyBase.OnHandleCreated(e)
+        ' Mono's ListBox scrolls to its focused row when its window is made, and on a page that
+        ' has not been laid out yet that leaves the selected first deck above the top; the list is
+        ' brought back so the selected row shows.
+        If SelectedIndex >= 0 AndAlso TopIndex > SelectedIndex Then TopIndex = SelectedIndex
+    End Sub
+
     Protected Overrides Sub OnDrawItem(e As DrawItemEventArgs)
         ' An empty list can raise a draw call with index -1; that call and any item that is not a
         ' Deck are skipped without drawing.
