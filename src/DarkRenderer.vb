@@ -20,13 +20,17 @@ Public Class DarkRenderer
 
     Protected Overrides Sub OnRenderImageMargin(e As ToolStripRenderEventArgs)
         Using b As New SolidBrush(Theme.BgPanel)
-            e.Graphics.FillRectangle(b, e.AffectedBounds)
+            e.Graphics.FillRectangle(b, New Rectangle(0, 0, Math.Max(26, e.AffectedBounds.Right), e.ToolStrip.Height))
         End Using
     End Sub
 
     Protected Overrides Sub OnRenderMenuItemBackground(e As ToolStripItemRenderEventArgs)
+        ' Mono gives a menu's drop-down the bar's renderer only when the item is already on the bar
+        ' as its drop-down is made, so the drop-down is handed this renderer as its item is drawn.
+        Dim mi = TryCast(e.Item, ToolStripMenuItem)
+        If mi IsNot Nothing AndAlso mi.HasDropDownItems AndAlso mi.DropDown.Renderer IsNot Me Then mi.DropDown.Renderer = Me
         Dim r As New Rectangle(Point.Empty, e.Item.Size)
-        Dim hot = e.Item.Selected OrElse (TypeOf e.Item Is ToolStripMenuItem AndAlso DirectCast(e.Item, ToolStripMenuItem).DropDown.Visible)
+        Dim hot = e.Item.Selected OrElse (mi IsNot Nothing AndAlso mi.HasDropDownItems AndAlso mi.DropDown.Visible)
         Using b As New SolidBrush(If(hot AndAlso e.Item.Enabled, Theme.BgHover, If(TypeOf e.ToolStrip Is ToolStripDropDown, Theme.BgPanel, Theme.BgDark)))
             e.Graphics.FillRectangle(b, r)
         End Using
