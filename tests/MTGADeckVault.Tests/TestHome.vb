@@ -14,6 +14,12 @@ Public Module TestHome
     Private stubBase As String
 
     ''' <summary>
+    ''' Exceptions raised on the UI thread while a test ran, which the program would report in its
+    ''' "Something unexpected happened" box.
+    ''' </summary>
+    Public ReadOnly UiErrors As New List(Of Exception)
+
+    ''' <summary>
     ''' Points the data folder at a new temporary home before Paths is first read, then empties the
     ''' library, settings, backups and card caches so each test starts as a new user.
     ''' </summary>
@@ -22,7 +28,9 @@ Public Module TestHome
             home = Path.Combine(Path.GetTempPath(), "vault-tests-" & Guid.NewGuid().ToString("N"))
             Directory.CreateDirectory(home)
             Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", Path.Combine(home, ".config"))
+            AddHandler Application.ThreadException, Sub(s, e) UiErrors.Add(e.Exception)
         End If
+        UiErrors.Clear()
         ' Kept in a method of its own: Mono may set up Paths as soon as a method that reads it is
         ' compiled, which must come after the variable above is set.
         ResetData()
@@ -122,3 +130,23 @@ Public Module TestHome
         Return d
     End Function
 End Module
+
+''' <summary>The program's main window, built and shown as Program.Main does, for one test.</summary>
+Public Class OpenMain
+    Implements IDisposable
+    Public ReadOnly Form As MainForm
+
+    Public Sub New()
+        Form = New MainForm()
+        Form.Show()
+        Application.DoEvents()
+    End Sub
+
+    Public Function Page(Of T)(name As String) As T
+        Return Field(Of T)(Form, name)
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Form.Dispose()
+    End Sub
+End Class
