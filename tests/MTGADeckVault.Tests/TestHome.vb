@@ -38,7 +38,15 @@ Public Module TestHome
 
     Private Sub ResetData()
         Assert.StartsWith(home, Paths.DataDir)
-        If Directory.Exists(Paths.DataDir) Then Directory.Delete(Paths.DataDir, True)
+        ' Image downloads of the last test may still be writing into the cache, so this retries.
+        For i = 1 To 10
+            Try
+                If Directory.Exists(Paths.DataDir) Then Directory.Delete(Paths.DataDir, True)
+                Exit For
+            Catch ex As IOException
+                Threading.Thread.Sleep(200)
+            End Try
+        Next
         Paths.EnsureDirs()
         AppSettings.Current = New AppSettings()
         If stubBase IsNot Nothing Then AppSettings.Current.ApiBase = stubBase
