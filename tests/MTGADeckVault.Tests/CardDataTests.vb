@@ -40,6 +40,8 @@ Public Class CardDataTests
     <Fact>
     Public Sub J32_ANetworkFailureIsReportedOnce()
         AppSettings.Current.ApiBase = "http://127.0.0.1:9"
+        ' Another test's failure may have used up the one notice every 20 seconds.
+        GetType(CardService).GetField("lastNetNotice", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).SetValue(CardService.Instance, DateTime.MinValue)
         Dim said As New Collections.Concurrent.ConcurrentQueue(Of String)
         Dim h As CardService.NetworkProblemEventHandler = Sub(msg) said.Enqueue(msg)
         AddHandler CardService.Instance.NetworkProblem, h
