@@ -270,8 +270,8 @@ Public Class BuilderPage
         lblValid.SetBounds(14, 98, 392, 50)
         pDeckTop.Controls.AddRange(New Control() {lblTitle, txtName, cmbFormat, lblCounts, lblValid})
 
-        ' Ten buttons at a 6-pixel margin wrap into two rows within the 82-pixel height.
-        pDeckBtn = New FlowLayoutPanel() With {.Dock = DockStyle.Top, .Height = 82, .BackColor = Theme.BgPanel}
+        ' Ten buttons at a 6-pixel margin wrap into three rows within the 120-pixel height.
+        pDeckBtn = New FlowLayoutPanel() With {.Dock = DockStyle.Top, .Height = 120, .BackColor = Theme.BgPanel}
         pDeckBtn.Padding = New Padding(14, 4, 0, 0)
         btnSave = Theme.MakeButton("Save deck", True, 96)
         btnRevert = Theme.MakeButton("Revert", False, 80)

@@ -128,5 +128,8 @@ Public Class BuilderTests
         Assert.Contains("""name"":""Saved deck""", File.ReadAllText(Paths.LibraryFile))
         Assert.False(Field(Of Boolean)(page, "dirty"))
         Assert.True(page.ConfirmLeave())
+        Dim row = Field(Of FlowLayoutPanel)(page, "pDeckBtn")
+        Assert.True(Find(Of Button)(row, "Library").Bottom <= row.ClientSize.Height)
+        Assert.True(Find(Of Button)(row, "Paste import").Bottom <= row.ClientSize.Height)
     End Sub
 End Class
