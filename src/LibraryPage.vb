@@ -343,6 +343,9 @@ Public Class LibraryPage
     ' ===== statistics =====
     Private Sub BuildStats()
         pStats = New Panel : pStats.Dock = DockStyle.Fill : pStats.Visible = False
+        ' Sized to hold the 800-pixel tiles and charts with a 20-pixel margin, so that their right
+        ' and bottom anchors keep that margin when the panel takes the page's size.
+        pStats.Size = New Size(840, 520)
         statTiles = New StatTiles : statTiles.SetBounds(20, 16, 800, 78) : statTiles.Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right
         statFlow = New FlowLayoutPanel
         statFlow.SetBounds(20, 108, 800, 400) : statFlow.Anchor = AnchorStyles.Top Or AnchorStyles.Bottom Or AnchorStyles.Left Or AnchorStyles.Right

@@ -105,6 +105,8 @@ Public Class LibraryTests
         CallPrivate(page, "SetMode", "Statistics")
         Dim tiles = Field(Of StatTiles)(page, "statTiles").Tiles.Select(Function(t) t.Value).ToArray()
         Assert.Equal({"60", "44 / 16", "3.75", "$1.60", "8/8/0/0"}, tiles)
+        Dim shown = Field(Of StatTiles)(page, "statTiles")
+        Assert.True(shown.Right <= shown.Parent.ClientSize.Width)
     End Sub
 
     <Fact>
