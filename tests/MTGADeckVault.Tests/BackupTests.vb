@@ -1,5 +1,6 @@
 Imports System.IO.Compression
 
+<Collection("Vault")>
 Public Class BackupTests
     Public Sub New()
         TestHome.Reset()

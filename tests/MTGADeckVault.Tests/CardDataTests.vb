@@ -1,3 +1,4 @@
+<Collection("Vault")>
 Public Class CardDataTests
     Public Sub New()
         TestHome.Reset()

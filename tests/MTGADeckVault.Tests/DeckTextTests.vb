@@ -1,3 +1,4 @@
+<Collection("Vault")>
 Public Class DeckTextTests
     Public Sub New()
         TestHome.Reset()

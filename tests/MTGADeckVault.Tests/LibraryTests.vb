@@ -1,3 +1,4 @@
+<Collection("Vault")>
 Public Class LibraryTests
     Implements IDisposable
     Private ReadOnly m As OpenMain

@@ -1,3 +1,4 @@
+<Collection("Vault")>
 Public Class SettingsTests
     Public Sub New()
         TestHome.Reset()

@@ -1,3 +1,4 @@
+<Collection("Vault")>
 Public Class StartTests
     Public Sub New()
         TestHome.Reset()

@@ -1,3 +1,4 @@
+<Collection("Vault")>
 Public Class SyncTests
     Public Sub New()
         TestHome.Reset()

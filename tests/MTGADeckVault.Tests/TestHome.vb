@@ -3,6 +3,19 @@ Imports System.Reflection
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
+''' <summary>All test classes share one collection, whose fixture stops the Scryfall stand-in at the end.</summary>
+<CollectionDefinition("Vault")>
+Public Class VaultCollection
+    Implements ICollectionFixture(Of ScryfallStandIn)
+End Class
+
+Public Class ScryfallStandIn
+    Implements IDisposable
+    Public Sub Dispose() Implements IDisposable.Dispose
+        TestHome.StopScryfall()
+    End Sub
+End Class
+
 ''' <summary>
 ''' Shared set-up for the tests: a temporary home folder that Paths takes as its data folder, a
 ''' clean library and settings for each test, the Scryfall stand-in started once on a free port, and
@@ -72,12 +85,6 @@ Public Module TestHome
             l.Stop()
             Dim exe = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ScryfallStub.exe")
             stub = Process.Start(New ProcessStartInfo("mono", """" & exe & """ " & port) With {.UseShellExecute = False, .RedirectStandardOutput = True})
-            AddHandler AppDomain.CurrentDomain.ProcessExit, Sub()
-                                                                Try
-                                                                    stub.Kill()
-                                                                Catch
-                                                                End Try
-                                                            End Sub
             stubBase = "http://127.0.0.1:" & port
             For i = 1 To 100
                 Try
@@ -90,6 +97,16 @@ Public Module TestHome
             Next
         End If
         AppSettings.Current.ApiBase = stubBase
+    End Sub
+
+    Public Sub StopScryfall()
+        If stub Is Nothing Then Return
+        Try
+            stub.Kill()
+        Catch
+        End Try
+        stub = Nothing
+        stubBase = Nothing
     End Sub
 
     Public Function RepoFile(ParamArray parts As String()) As String
