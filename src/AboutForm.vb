@@ -201,11 +201,12 @@ Public Class AboutForm
         End While
         If emitAcc > 3.0F Then emitAcc = 3.0F
 
-        ' Walking backwards keeps RemoveAt from shifting items that have not been visited yet.
+        ' Walking backwards keeps RemoveAt from shifting items that have not been visited yet. A
+        ' particle that reaches the bottom of the band goes, as nothing repaints it below there.
         For j = parts.Count - 1 To 0 Step -1
             Dim pt = parts(j)
             pt.X += pt.VX * dt : pt.Y += pt.VY * dt : pt.Life -= dt
-            If pt.Life <= 0 Then parts.RemoveAt(j)
+            If pt.Life <= 0 OrElse pt.Y + pt.Size / 2 > 330.0F Then parts.RemoveAt(j)
         Next
 
         ' Only the animated top band is repainted each tick; the card below repaints only when the

@@ -288,7 +288,7 @@ Public Module Actions
         Using dlg As New FolderBrowserDialog()
             dlg.Description = "Choose a folder - one MTG Arena import-ready .txt file will be written per deck."
             If dlg.ShowDialog(Owner()) <> DialogResult.OK Then Return
-            ProgressForm.Run(Owner(), "Preparing deck lists...",
+            If Not ProgressForm.Run(Owner(), "Preparing deck lists...",
                 Sub(pf)
                     Dim i = 0
                     ' ToList takes a snapshot, so the loop walks a fixed copy of the deck list.
@@ -299,7 +299,7 @@ Public Module Actions
                         ' The progress total is read from the live deck count on each step.
                         pf.Report(i, DeckStore.Decks.Count, d.Name)
                     Next
-                End Sub)
+                End Sub) Then Return
             DeckStore.ExportAllToFolder(dlg.SelectedPath)
             MainForm.Current.SetStatus("Exported " & DeckStore.Decks.Count & " decks to " & dlg.SelectedPath)
         End Using

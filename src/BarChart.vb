@@ -61,9 +61,9 @@ Public Class BarChart
             Dim x = px + slot * i + (slot - bw) / 2
             Dim c = If(i < cols.Count, cols(i), Theme.Gold)
             ' Zero or negative values draw no bar and no number, but still get their label; a tiny
-            ' positive value is drawn at least 2 px tall.
+            ' positive value is drawn at least 2 px tall, up from the baseline.
             If values(i) > 0 Then
-                Dim br = New RectangleF(x, botPad - barH, bw, Math.Max(2.0F, barH))
+                Dim br = New RectangleF(x, botPad - Math.Max(2.0F, barH), bw, Math.Max(2.0F, barH))
                 ' The 90-degree gradient runs from a lightened shade at the top to a darkened
                 ' shade at the bottom.
                 Using b As New LinearGradientBrush(br, ControlPaint.Light(c, 0.25F), ControlPaint.Dark(c, 0.15F), 90.0F)

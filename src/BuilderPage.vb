@@ -443,13 +443,13 @@ Public Class BuilderPage
 #Region "identity"
     ''' <summary>False cancels moving off an unsaved deck.</summary>
     Public Function ConfirmLeave() As Boolean
-        ' With nothing unsaved, leaving is always allowed. Yes saves, No only clears the flag, and
-        ' Cancel returns False so the caller stays on the deck.
+        ' With nothing unsaved, leaving is always allowed. Yes saves, No reloads the stored deck so
+        ' the edits are dropped, and Cancel returns False so the caller stays on the deck.
         If Not dirty OrElse work Is Nothing Then Return True
         Dim ans = MessageBox.Show(FindForm(), "Save changes to """ & work.Name & """ before leaving the builder?",
                                   "MTGA Deck Vault", MessageBoxButtons.YesNoCancel, MessageBoxIcon.Question)
         If ans = DialogResult.Cancel Then Return False
-        If ans = DialogResult.Yes Then SaveDeck() Else dirty = False
+        If ans = DialogResult.Yes Then SaveDeck() Else LoadWork(original.Clone(True))
         Return True
     End Function
 
@@ -887,6 +887,8 @@ Public Class BuilderPage
                                            Catch ex As Exception
                                            End Try
                                        End Sub)
+        ' Disposed once closed, after any item's Click has run.
+        AddHandler m.Closed, Sub() BeginInvoke(New MethodInvoker(AddressOf m.Dispose))
         m.Show(resultsGrid, pt)
     End Sub
 #End Region

@@ -81,6 +81,15 @@ Public Class CardGridControl
         Theme.UI(Me, Sub() Invalidate())
     End Sub
 
+    ''' <summary>The service outlives the control, so its handlers are taken off here.</summary>
+    Protected Overrides Sub Dispose(disposing As Boolean)
+        If disposing Then
+            RemoveHandler CardService.Instance.ImageLoaded, AddressOf OnImg
+            RemoveHandler CardService.Instance.CardLoaded, AddressOf OnCard
+        End If
+        MyBase.Dispose(disposing)
+    End Sub
+
     Public Sub SetItems(list As List(Of GridItem))
         ' The caller's list is kept by reference, not copied; hover and selection are reset
         ' because their old indexes may point at different items.

@@ -16,7 +16,15 @@ Public Class CardPreviewPanel
         Me.BackColor = Theme.BgPanel
         ' Every ImageLoaded event repaints the panel whatever URL it carries, so an image that
         ' GetImage lacked during an earlier paint appears on a later one.
-        AddHandler CardService.Instance.ImageLoaded, Sub(u) Theme.UI(Me, Sub() Invalidate())
+        AddHandler CardService.Instance.ImageLoaded, AddressOf OnImg
+    End Sub
+    Private Sub OnImg(url As String)
+        Theme.UI(Me, Sub() Invalidate())
+    End Sub
+    Protected Overrides Sub Dispose(disposing As Boolean)
+        ' The service outlives the panel, so its handler is taken off here.
+        If disposing Then RemoveHandler CardService.Instance.ImageLoaded, AddressOf OnImg
+        MyBase.Dispose(disposing)
     End Sub
     Public Sub ShowCard(c As CardInfo)
         ' Showing a new card always resets the view to the front face.

@@ -293,13 +293,14 @@ Public Class CardService
         Try
             json = HttpGet(AppSettings.Current.ApiBase & "/cards/arena/" & id)
         Catch ex As WebException
-            Dim resp = TryCast(ex.Response, HttpWebResponse)
-            If resp IsNot Nothing AndAlso resp.StatusCode = HttpStatusCode.NotFound Then
-                SyncLock lockObj
-                    missing.Add(id)
-                End SyncLock
-                Return Nothing
-            End If
+            Using resp = TryCast(ex.Response, HttpWebResponse)
+                If resp IsNot Nothing AndAlso resp.StatusCode = HttpStatusCode.NotFound Then
+                    SyncLock lockObj
+                        missing.Add(id)
+                    End SyncLock
+                    Return Nothing
+                End If
+            End Using
             Throw
         End Try
         Dim c As CardInfo = CardInfo.FromScryfall(Jx.AsDict(Jx.Parse(json)))
@@ -364,8 +365,9 @@ Public Class CardService
         Try
             json = HttpGet(AppSettings.Current.ApiBase & "/cards/search?q=" & Uri.EscapeDataString(query) & "&unique=cards&order=name&page=" & page)
         Catch ex As WebException
-            Dim resp = TryCast(ex.Response, HttpWebResponse)
-            If resp IsNot Nothing AndAlso resp.StatusCode = HttpStatusCode.NotFound Then Return res
+            Using resp = TryCast(ex.Response, HttpWebResponse)
+                If resp IsNot Nothing AndAlso resp.StatusCode = HttpStatusCode.NotFound Then Return res
+            End Using
             Throw
         End Try
         Dim root = Jx.AsDict(Jx.Parse(json))
@@ -387,6 +389,7 @@ Public Class CardService
         Try
             Return CardInfo.FromScryfall(Jx.AsDict(Jx.Parse(HttpGet(url))))
         Catch ex As WebException
+            If ex.Response IsNot Nothing Then ex.Response.Close()
             Return Nothing
         End Try
     End Function

@@ -198,5 +198,6 @@ Public Class DeckListView
         Dim clip As Region = g.Clip : g.SetClip(r)
         Theme.DrawMana(g, cost, r.X + 6, y, sz)
         g.Clip = clip
+        clip.Dispose()
     End Sub
 End Class

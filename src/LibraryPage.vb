@@ -337,6 +337,8 @@ Public Class LibraryPage
                                                                                           End Try
                                                                                       End Sub
         m.Items.Add(iCopy) : m.Items.Add(iWeb)
+        ' Disposed once closed, after any item's Click has run.
+        AddHandler m.Closed, Sub() BeginInvoke(New MethodInvoker(AddressOf m.Dispose))
         m.Show(owner, pt)
     End Sub
 

@@ -215,7 +215,9 @@ Public Class MainForm
                                      Using br As New LinearGradientBrush(New Rectangle(18, 12, 36, 36), Theme.GoldBright, Color.FromArgb(176, 128, 40), 90)
                                          g.FillPolygon(br, pts)
                                      End Using
-                                     Theme.Txt(g, "MTGA DECK VAULT", New Font("Segoe UI Semibold", 15), Theme.GoldBright, New RectangleF(66, 8, 400, 28), StringAlignment.Near, StringAlignment.Center, False)
+                                     Using titleFont As New Font("Segoe UI Semibold", 15)
+                                         Theme.Txt(g, "MTGA DECK VAULT", titleFont, Theme.GoldBright, New RectangleF(66, 8, 400, 28), StringAlignment.Near, StringAlignment.Center, False)
+                                     End Using
                                      Theme.Txt(g, "Deck manager, backup & builder for MTG Arena", Theme.FontSmall, Theme.TextDim, New RectangleF(68, 36, 400, 18), StringAlignment.Near, StringAlignment.Center, False)
                                      Using p As New Pen(Theme.BorderCol)
                                          g.DrawLine(p, 0, header.Height - 1, header.Width, header.Height - 1)

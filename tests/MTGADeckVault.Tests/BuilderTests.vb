@@ -133,4 +133,15 @@ Public Class BuilderTests
         Assert.True(Find(Of Button)(row, "Library").Bottom <= row.ClientSize.Height)
         Assert.True(Find(Of Button)(row, "Paste import").Bottom <= row.ClientSize.Height)
     End Sub
+
+    <Fact>
+    Public Sub J22_NoOnLeavingDropsTheEditsBeforeTheDeckIsReopened()
+        Dim d = OpenNew("Keep me", "Standard", 87012, 4)
+        page.AddCard(CardService.Instance.Peek(87012), 1, "Main")
+        Answer("MessageBoxForm", "No")
+        Find(Of Button)(Field(Of FlowLayoutPanel)(page, "pDeckBtn"), "Library").PerformClick()
+        m.Form.ShowBuilder(d)
+        Assert.Equal(4, Field(Of Deck)(page, "work").Main.Single().Qty)
+        Assert.Equal(4, d.Main.Single().Qty)
+    End Sub
 End Class

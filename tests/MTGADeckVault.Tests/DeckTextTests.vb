@@ -79,4 +79,19 @@ Public Class DeckTextTests
         Assert.Equal({"A_B.txt", "Burn.txt", "burn (2).txt"}, Directory.GetFiles(dir).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f, StringComparer.Ordinal).ToArray())
         Assert.Contains("21 Unknown Card #87003", File.ReadAllText(Path.Combine(dir, "burn (2).txt")))
     End Sub
+
+    <Fact>
+    Public Sub J27_CancellingTheCardDownloadExportsNothing()
+        UseScryfall()
+        For i = 1 To 3
+            DeckStore.Decks.Add(NewDeck("Deck " & i, "Standard", 70000 + i * 10, 1, 70001 + i * 10, 1, 70002 + i * 10, 1))
+        Next
+        Dim dir = Directory.CreateDirectory(Path.Combine(DataHome, "export-" & Guid.NewGuid().ToString("N"))).FullName
+        Using New OpenMain()
+            Answer("DialogForm", "OK", dir)
+            Answer("ProgressForm", "Cancel")
+            Actions.ExportAllText()
+        End Using
+        Assert.Empty(Directory.GetFiles(dir))
+    End Sub
 End Class

@@ -147,6 +147,28 @@ Public Module TestHome
         Return Nothing
     End Function
 
+    ''' <summary>
+    ''' Answers the next modal dialog of this type that the program opens: a timer on the UI thread
+    ''' clicks the button with this text. In Mono's folder dialog, folder is chosen in its tree first.
+    ''' </summary>
+    Public Sub Answer(formType As String, button As String, Optional folder As String = Nothing)
+        Dim t As New Timer With {.Interval = 50}
+        AddHandler t.Tick, Sub()
+                               For Each f In Application.OpenForms.Cast(Of Form)().Where(Function(o) o.GetType().Name = formType).ToList()
+                                   Dim b = Find(Of Button)(f, button)
+                                   If b Is Nothing OrElse Not b.Visible Then Continue For
+                                   t.Dispose()
+                                   If folder IsNot Nothing Then
+                                       Dim tree = Find(Of TreeView)(f)
+                                       tree.GetType().GetProperty("SelectedPath", BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public).SetValue(tree, folder)
+                                   End If
+                                   b.PerformClick()
+                                   Return
+                               Next
+                           End Sub
+        t.Start()
+    End Sub
+
     Public Function NewDeck(name As String, format As String, ParamArray main As Integer()) As Deck
         Dim d As New Deck With {.Name = name, .Format = format}
         For i = 0 To main.Length - 2 Step 2
