@@ -708,10 +708,9 @@ Public Class BuilderPage
         deckList.SetRows(DeckView.BuildRows(work, True), sel)
 
         ' counts at a glance
-        Dim sb = work.SideCount
         ' Reads, for example, "Main 60  +  Cmdr 1   Side 15". The commander part appears only when
         ' Command has entries.
-        lblCounts.Text = "Main " & work.MainCount & If(work.Command.Count > 0, "  +  Cmdr " & work.Command.Sum(Function(e) e.Qty), "") & "   Side " & sb
+        lblCounts.Text = "Main " & work.MainCount & If(work.Command.Count > 0, "  +  Cmdr " & work.Command.Sum(Function(e) e.Qty), "") & "   Side " & work.SideCount
 
         ' validity, one glance
         Dim res = DeckRules.Validate(work)

@@ -65,8 +65,8 @@ Public Class DeckListBox
                   New RectangleF(nx, b.Y + 6, b.Width - nx - pipW - 14, 22), StringAlignment.Near, StringAlignment.Center, False)
         ' The side count is appended only when it is positive, for example "Standard  -  60 cards
         ' + 15 side".
-        Dim sub2 As String = d.Format & "  -  " & d.MainCount & " cards" & If(d.SideCount > 0, " + " & d.SideCount & " side", "")
-        Theme.Txt(g, sub2, Theme.FontSmall, Theme.TextDim,
+        Dim subtitle As String = d.Format & "  -  " & d.MainCount & " cards" & If(d.SideCount > 0, " + " & d.SideCount & " side", "")
+        Theme.Txt(g, subtitle, Theme.FontSmall, Theme.TextDim,
                   New RectangleF(b.X + 14, b.Y + 30, b.Width - 28, 18), StringAlignment.Near, StringAlignment.Center, False)
         Theme.DrawPips(g, cols, b.Right - pipW - 6, b.Y + 9, 16)
 

@@ -117,9 +117,9 @@ Public Class DeckListView
         ' The width left after the fixed columns is split between Card and Type. For example, a
         ' client width of 600 minus 44+112+70+56 leaves 318, so Card gets 179 (minimum 120) and
         ' Type gets 139 (minimum 80).
-        Dim named As Integer = Me.ClientSize.Width - (Me.Columns(0).Width + Me.Columns(2).Width + Me.Columns(4).Width + Me.Columns(5).Width)
-        Me.Columns(1).Width = Math.Max(120, named \ 2 + 20)
-        Me.Columns(3).Width = Math.Max(80, named - Me.Columns(1).Width)
+        Dim spare As Integer = Me.ClientSize.Width - (Me.Columns(0).Width + Me.Columns(2).Width + Me.Columns(4).Width + Me.Columns(5).Width)
+        Me.Columns(1).Width = Math.Max(120, spare \ 2 + 20)
+        Me.Columns(3).Width = Math.Max(80, spare - Me.Columns(1).Width)
     End Sub
 
     Protected Overrides Sub OnDrawColumnHeader(e As DrawListViewColumnHeaderEventArgs)

@@ -80,10 +80,9 @@ Public Class ProgressForm
                                               Catch workEx As Exception
                                                   pf.Failure = workEx
                                               End Try
-                                              Dim f As ProgressForm = pf
                                               ' The form is closed whether the work succeeded or
                                               ' threw, which ends ShowDialog.
-                                              UI(f, Sub() pf.Close())
+                                              UI(pf, Sub() pf.Close())
                                           End Sub)
                              End Sub
         pf.ShowDialog(owner)
