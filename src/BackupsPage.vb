@@ -30,7 +30,7 @@ Public Class BackupsPage
         ' current size minus one pixel so the 1-pixel stroke stays inside the bounds.
         AddHandler pCard.Paint, Sub(s, e)
                                     Theme.HQ(e.Graphics)
-                                    Dim ch = New RectangleF(0, 0, CSng(pCard.Width - 1), CSng(pCard.Height - 1))
+                                    Dim ch = New RectangleF(0, 0, pCard.Width - 1, pCard.Height - 1)
                                     Theme.FillRounded(e.Graphics, Theme.BgPanel, ch, 8)
                                     Theme.StrokeRounded(e.Graphics, Theme.BorderCol, ch, 8, 1)
                                 End Sub

@@ -103,7 +103,7 @@ Public Class DashboardPage
         Dim cw = w - leftW - 16
         ' Integer division splits the height left after the 12-pixel gap between the two charts,
         ' with a 110-pixel minimum each.
-        Dim ch = Math.Max(110, CInt(h - 12) \ 2)
+        Dim ch = Math.Max(110, (h - 12) \ 2)
         chartFormats.SetBounds(cx, listTop, cw, ch)
         chartColors.SetBounds(cx, listTop + ch + 12, cw, ch)
     End Sub

@@ -176,7 +176,7 @@ Public Module DeckRules
         If tooMany.Count > 0 Then res.Errors.Add("Too many copies: " & Trunc(tooMany))
         If offColor.Count > 0 Then res.Errors.Add("Outside the commander's color identity: " & Trunc(offColor))
         ' The count reported here is of entries, matching the unresolved counter above.
-        If unresolved > 0 Then res.Notes.Add(CStr(unresolved) & " card(s) still loading - legality check is incomplete.")
+        If unresolved > 0 Then res.Notes.Add(unresolved & " card(s) still loading - legality check is incomplete.")
         If fmt = "Other" Then res.Notes.Add("No format rules are applied to ""Other"" decks.")
         Return res
     End Function

@@ -229,7 +229,6 @@ Public Class TextImportDialog
         txt.ScrollBars = ScrollBars.Vertical
         txt.Location = New Point(16, 100)
         txt.Size = New Size(528, 358)
-        txt.Font = Theme.FontMono
         Theme.StyleInput(txt)
         txt.Font = Theme.FontMono
         txt.Text = prefill

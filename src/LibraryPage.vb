@@ -651,7 +651,7 @@ Public Class LibraryPage
         ' Eight mana-value buckets, 0 to 7, with the last labelled "7+". s.Curve is read at
         ' indices 0..7.
         For i = 0 To 7
-            labels.Add(If(i = 7, "7+", i.ToString())) : vals.Add(CDbl(s.Curve(i))) : cols.Add(Theme.Gold)
+            labels.Add(If(i = 7, "7+", i.ToString())) : vals.Add(s.Curve(i)) : cols.Add(Theme.Gold)
         Next
         chCurve.SetData(labels, vals, cols)
 
