@@ -327,8 +327,8 @@ Public Class AboutForm
         ' The title font is created and disposed on every paint.
         Using tf = New Font("Segoe UI Semibold", 30.0F, FontStyle.Bold, GraphicsUnit.Point)
             Dim sz As SizeF = g.MeasureString(title, tf)
-            ' The title is centred on the hard-coded form width of 640, which matches FormW.
-            Dim tx As Single = (640 - sz.Width) / 2
+            ' The title is centred on the form width.
+            Dim tx As Single = (FormW - sz.Width) / 2
             Dim ty As Single = 238.0F
             Using sb = New SolidBrush(Color.FromArgb(130, 0, 0, 0))
                 g.DrawString(title, tf, sb, tx + 2, ty + 2)
@@ -358,7 +358,7 @@ Public Class AboutForm
 
         ' tagline
         Theme.Txt(g, "Deck manager, backup & builder for MTG Arena", Theme.FontUI, Theme.TextDim,
-                  New RectangleF(0, 292, 640, 22), StringAlignment.Center, StringAlignment.Center, False)
+                  New RectangleF(0, 292, FormW, 22), StringAlignment.Center, StringAlignment.Center, False)
 
         ' info card
         Dim card = New RectangleF(40, 330, 560, 156)
@@ -366,13 +366,12 @@ Public Class AboutForm
         ' leave stale link styling.
         Theme.FillRounded(g, Color.FromArgb(190, 18, 21, 32), card, 10.0F)
         Theme.StrokeRounded(g, Color.FromArgb(120, Theme.Gold), card, 10.0F, 1.2F)
-        Dim rowsList As New List(Of String())
-        rowsList.Add(New String() {"Author", "Jordan Ellis"})
-        rowsList.Add(New String() {"Version", "1.0.0   (build " & buildDate & ")"})
-        rowsList.Add(New String() {"Website", "https://deck-author.example/"})
-        rowsList.Add(New String() {"Runtime", ".NET Framework " & Environment.Version.ToString() & If(Environment.Is64BitProcess, "  -  64-bit", "  -  32-bit")})
-        rowsList.Add(New String() {"Platform", "Windows Forms  -  VB.NET"})
-        Dim rows = rowsList
+        Dim rows As New List(Of String())
+        rows.Add(New String() {"Author", "Jordan Ellis"})
+        rows.Add(New String() {"Version", "1.0.0   (build " & buildDate & ")"})
+        rows.Add(New String() {"Website", "https://deck-author.example/"})
+        rows.Add(New String() {"Runtime", ".NET Framework " & Environment.Version.ToString() & If(Environment.Is64BitProcess, "  -  64-bit", "  -  32-bit")})
+        rows.Add(New String() {"Platform", "Windows Forms  -  VB.NET"})
         For ri = 0 To rows.Count - 1
             ' Rows are spaced 26 px apart from 14 px below the card top. The fifth row ends at 14
             ' + 104 + 22 = 140, inside the card's 156 px height.
